@@ -126,7 +126,7 @@ Public Event ClientDisconnected()
 
                 ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateRemoteCertificate
 
-                If Right(URI, 1) <> "/" Then URI += "\"
+                If Right(URI, 1) <> "/" Then URI += "/"
                 Client = New WebSocket(URI)
                 Client.AutoSendPingInterval = 30
                 If CheckSSLPolicy = False Then
@@ -153,7 +153,7 @@ Public Event ClientDisconnected()
                 Dim theuri As String = "ws://" & TargetServer & ":" & Port & "/"
                 If theuri Is Nothing Then theuri = ""
                 If theuri <> "" Then
-                    If Right(theuri, 1) <> "/" Then theuri += "\"
+                    If Right(theuri, 1) <> "/" Then theuri += "/"
                     Client = New WebSocket(theuri)
                     Client.Open()
                 End If
@@ -389,8 +389,9 @@ redir:
     Private Sub Client_Error(sender As Object, e As SuperSocket.ClientEngine.ErrorEventArgs) Handles Client.Error
         On Error Resume Next
         If Client IsNot Nothing Then
-            Client.Close()
+            ' Unhooks the client before closing it: Close on a failed socket raises Error again.
             Client = Nothing
+            sender.Close()
         End If
         IsConnected = False
         RaiseEvent ClientDisconnected()
