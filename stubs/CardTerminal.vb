@@ -81,7 +81,8 @@ Namespace aloahacsp
 
         ''' <summary>True when PIN is the selected card's PIN; DataOut, Flag and Mode are not used.</summary>
         Public Function verify_password(PIN As String, ByRef DataOut As String, Flag As Boolean, Mode As Integer) As Boolean
-            Verified = Card(Reader, "pin") <> "" And Card(Reader, "pin") = PIN
+            Dim CardPin As String = Card(Reader, "pin")
+            Verified = CardPin <> "" And CardPin = PIN
             Return Verified
         End Function
 
