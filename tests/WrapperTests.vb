@@ -72,25 +72,26 @@ Public Class WrapperTests
             Assert.Equal(Certificate.Thumbprint, p.ServerThumbprint)
         End Using
 
-        Registry.SetValue(Web, "CheckSSLPolicy", "0")
+        Using Key As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Selravio\web")
+            Key.DeleteValue("CheckSSLPolicy", False)
+            Key.DeleteValue("LastWebSockClientError", False)
+        End Using
         Dim Connected As Boolean = False
-        Dim Trusting As New Wrapper(URI:="wss://127.0.0.1:" & Port, ID:="C1")
+        Dim Refused As Boolean = False
+        Dim Checking As New Wrapper(URI:="wss://127.0.0.1:" & Port, ID:="C1")
+        AddHandler Checking.ClientConnected, Sub(URL) Connected = True
+        AddHandler Checking.ClientDisconnected, Sub() Refused = True
+        Assert.True(Peer.Within(Function() Refused), "refused")
+        Thread.Sleep(500) ' lets Client_Error write the error; Mono's registry is not safe across threads
+        Assert.False(Connected)
+        Assert.Equal("1", Registry.GetValue(Web, "CheckSSLPolicy", ""))
+        Assert.NotEqual("", Registry.GetValue(Web, "LastWebSockClientError", ""))
+
+        Registry.SetValue(Web, "CheckSSLPolicy", "0")
+        Dim Trusting As New Wrapper(URI:="wss://127.0.0.1:" & Port, ID:="C2")
         AddHandler Trusting.ClientConnected, Sub(URL) Connected = True
         Assert.True(Peer.Within(Function() Connected), "trusting")
         Trusting.CloseAll()
-
-        Using Key As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Selravio\web", True)
-            Key.DeleteValue("CheckSSLPolicy")
-            Key.DeleteValue("LastWebSockClientError", False)
-        End Using
-        Connected = False
-        Dim Checking As New Wrapper(URI:="wss://127.0.0.1:" & Port, ID:="C2")
-        Dim Refused As Boolean = False
-        AddHandler Checking.ClientConnected, Sub(URL) Connected = True
-        AddHandler Checking.ClientDisconnected, Sub() Refused = True
-        Assert.True(Peer.Within(Function() Refused And CStr(Registry.GetValue(Web, "LastWebSockClientError", "")) <> ""), "refused")
-        Assert.False(Connected, "checking")
-        Assert.Equal("1", Registry.GetValue(Web, "CheckSSLPolicy", ""))
         Checking.CloseAll()
         Server.CloseAll()
     End Sub
@@ -119,14 +120,24 @@ Public Class WrapperTests
         End Using
     End Sub
 
-    ''' <summary>Makes a self-signed certificate and adds it, with its key, to CurrentUser\My.</summary>
+    ''' <summary>
+    ''' Makes a self-signed certificate and adds it, with its key, to CurrentUser\My. Mono's store
+    ''' hands on no private key for some RSA keys, so a new key is made until it gives one.
+    ''' </summary>
     Private Shared Function ImportCertificate() As X509Certificate2
         Dim Folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(Folder)
-        Run(Folder, "openssl", "req -x509 -newkey rsa:2048 -nodes -keyout k.pem -out c.pem -subj /CN=localhost -days 30")
-        Run(Folder, "openssl", "pkcs12 -export -in c.pem -inkey k.pem -out c.pfx -passout pass: -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
-        Run(Folder, "certmgr", "-add -c -p """" My c.pfx")
-        Return New X509Certificate2(Path.Combine(Folder, "c.pfx"), "")
+        For Attempt As Integer = 1 To 10
+            Run(Folder, "openssl", "req -x509 -newkey rsa:2048 -nodes -keyout k.pem -out c.pem -subj /CN=localhost -days 30")
+            Run(Folder, "openssl", "pkcs12 -export -in c.pem -inkey k.pem -out c.pfx -passout pass: -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
+            Run(Folder, "certmgr", "-add -c -p """" My c.pfx")
+            Dim Store As New X509Store(StoreName.My, StoreLocation.CurrentUser)
+            Store.Open(OpenFlags.ReadOnly)
+            Dim Found As X509Certificate2 = Store.Certificates.Find(X509FindType.FindByThumbprint, New X509Certificate2(Path.Combine(Folder, "c.pem")).Thumbprint, False)(0)
+            Store.Close()
+            If Found.HasPrivateKey Then Return Found
+        Next
+        Throw New InvalidOperationException("CurrentUser\My gives no private key")
     End Function
 
     Private Shared Sub Run(Folder As String, Program As String, Arguments As String)
