@@ -37,8 +37,8 @@ Class HealthCardReader
     End Function
     ''' <summary>
     ''' Without a PIN, returns XMLRecord from HealthData.hdclass when that component is usable.
-    ''' With a PIN, or when that component fails, uses aloahacsp.selravio_csp instead: connect,
-    ''' optionally verify the PIN, read, then disconnect.
+    ''' With a PIN, or when that component is unusable or its read fails, uses
+    ''' aloahacsp.selravio_csp instead: connect, optionally verify the PIN, read, then disconnect.
     ''' </summary>
     Shared Function get_eGK_Data(SFID As Integer, Optional Reader As String = "", Optional PIN As String = "") As String
         On Error Resume Next
@@ -64,9 +64,11 @@ Class HealthCardReader
 
         If ok = True Then
             resp = MyCSP1.XMLRecord(SFID, CInt(Reader))
+            If Err.Number <> 0 Then ok = False
             MyCSP1 = Nothing
             System.GC.Collect()
-        Else
+        End If
+        If ok = False Then
             Dim MyCSP As Object = CreateObject("aloahacsp.selravio_csp")
             MyCSP1 = Nothing
             ' Clears errors left by the first attempt so the Err.Number check below reflects
@@ -101,13 +103,13 @@ Class HealthCardReader
                     ' & B" becomes "A", CR LF, "B".
                     resp = Replace(resp, " &vbCrLf& ", vbCrLf)
                     resp = Replace(resp, " & vbCrLf & ", vbCrLf)
-                    resp = Replace(resp, "&vbCrLf&", vbCrLf)
                     resp = Replace(resp, "&vbCrLf& ", vbCrLf)
+                    resp = Replace(resp, "&vbCrLf&", vbCrLf)
 
                     resp = Replace(resp, " +vbCrLf+ ", vbCrLf)
                     resp = Replace(resp, " + vbCrLf + ", vbCrLf)
-                    resp = Replace(resp, "+vbCrLf+", vbCrLf)
                     resp = Replace(resp, "+vbCrLf+ ", vbCrLf)
+                    resp = Replace(resp, "+vbCrLf+", vbCrLf)
                 End If
                 ' Runs whenever the component was created, even if connecting or reading
                 ' failed.

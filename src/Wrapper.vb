@@ -127,6 +127,11 @@ Public Event ClientDisconnected()
                 ServicePointManager.ServerCertificateValidationCallback = AddressOf ValidateRemoteCertificate
 
                 If Right(URI, 1) <> "/" Then URI += "/"
+                If Client IsNot Nothing Then
+                    Dim Pending As WebSocket = Client
+                    Client = Nothing
+                    Pending.Close()
+                End If
                 Client = New WebSocket(URI)
                 Client.AutoSendPingInterval = 30
                 If CheckSSLPolicy = False Then
@@ -196,10 +201,8 @@ Public Event ClientDisconnected()
     Private Sub Server_SessionClosed(ByVal session As WebSocketSession, ByVal value As CloseReason) Handles Server.SessionClosed
         Try
             _session = Nothing
-            IsListening = False
         Catch ex As Exception
             LastError = ex.Message
-            IsListening = False
         End Try
     End Sub
     Private Sub Client_Opened(sender As Object, e As EventArgs) Handles Client.Opened
@@ -269,19 +272,19 @@ Public Event ClientDisconnected()
                                 Dim myPosition As String = LCase(Trim(Splitted(1)))
                                 Dim myCommandID As Integer = CInt(Trim(Splitted(2)))
                                 Dim myOther As String = LCase(Trim(Splitted(3)))
-                                TheReturn = HealthCardReader.get_eGK_Data(myPosition, myCommandID, myOther)
+                                If Err.Number = 0 Then TheReturn = HealthCardReader.get_eGK_Data(myPosition, myCommandID, myOther)
                                 If Trim(TheReturn) = "" Then TheReturn = "NoData"
                             Case "xml"
                                 Dim myPosition As String = LCase(Trim(Splitted(1)))
                                 Dim myCommandID As Integer = CInt(Trim(Splitted(2)))
                                 Dim myOther As String = LCase(Trim(Splitted(3)))
-                                TheReturn = HealthCardReader.get_eGK_Data(myPosition, myCommandID, myOther)
+                                If Err.Number = 0 Then TheReturn = HealthCardReader.get_eGK_Data(myPosition, myCommandID, myOther)
                                 If Trim(TheReturn) = "" Then TheReturn = "NoData"
                             Case "b64"
                                 Dim myPosition As String = LCase(Trim(Splitted(1)))
                                 Dim myCommandID As Integer = CInt(Trim(Splitted(2)))
                                 Dim myOther As String = LCase(Trim(Splitted(3)))
-                                Dim mydata As String = HealthCardReader.get_eGK_Data(myPosition, myCommandID, myOther)
+                                Dim mydata As String = If(Err.Number = 0, HealthCardReader.get_eGK_Data(myPosition, myCommandID, myOther), "")
                                 Dim ToEncodeAsBytes() As Byte
                                 ToEncodeAsBytes = System.Text.Encoding.UTF8.GetBytes(mydata)
                                 TheReturn = System.Convert.ToBase64String(ToEncodeAsBytes)
@@ -289,12 +292,12 @@ Public Event ClientDisconnected()
                             Case "record"
                                 Dim myPosition As String = LCase(Trim(Splitted(1)))
                                 Dim myTool As Integer = CInt(Trim(Splitted(2)))
-                                TheReturn = HealthCardReader.get_record(CInt(myPosition), CStr(myTool), False)
+                                If Err.Number = 0 Then TheReturn = HealthCardReader.get_record(CInt(myPosition), CStr(myTool), False)
                                 If Trim(TheReturn) = "" Then TheReturn = "NoData"
                             Case "csv"
                                 Dim myPosition As String = LCase(Trim(Splitted(1)))
                                 Dim myTool As Integer = CInt(Trim(Splitted(2)))
-                                TheReturn = HealthCardReader.get_record(CInt(myPosition), CStr(myTool), True)
+                                If Err.Number = 0 Then TheReturn = HealthCardReader.get_record(CInt(myPosition), CStr(myTool), True)
                                 If Trim(TheReturn) = "" Then TheReturn = "NoData"
 
                             Case "connect"
