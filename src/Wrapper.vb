@@ -269,35 +269,35 @@ Public Event ClientDisconnected()
                         Select Case Splitted(0)
 
                             Case "egk"
-                                Dim myPosition As String = LCase(Trim(Splitted(1)))
-                                Dim myCommandID As Integer = CInt(Trim(Splitted(2)))
-                                Dim myOther As String = LCase(Trim(Splitted(3)))
-                                If Err.Number = 0 Then TheReturn = HealthCardReader.get_eGK_Data(myPosition, myCommandID, myOther)
+                                Dim mySFID As String = LCase(Trim(Splitted(1)))
+                                Dim myReader As Integer = CInt(Trim(Splitted(2)))
+                                Dim myPIN As String = LCase(Trim(Splitted(3)))
+                                If Err.Number = 0 Then TheReturn = HealthCardReader.get_eGK_Data(mySFID, myReader, myPIN)
                                 If Trim(TheReturn) = "" Then TheReturn = "NoData"
                             Case "xml"
-                                Dim myPosition As String = LCase(Trim(Splitted(1)))
-                                Dim myCommandID As Integer = CInt(Trim(Splitted(2)))
-                                Dim myOther As String = LCase(Trim(Splitted(3)))
-                                If Err.Number = 0 Then TheReturn = HealthCardReader.get_eGK_Data(myPosition, myCommandID, myOther)
+                                Dim mySFID As String = LCase(Trim(Splitted(1)))
+                                Dim myReader As Integer = CInt(Trim(Splitted(2)))
+                                Dim myPIN As String = LCase(Trim(Splitted(3)))
+                                If Err.Number = 0 Then TheReturn = HealthCardReader.get_eGK_Data(mySFID, myReader, myPIN)
                                 If Trim(TheReturn) = "" Then TheReturn = "NoData"
                             Case "b64"
-                                Dim myPosition As String = LCase(Trim(Splitted(1)))
-                                Dim myCommandID As Integer = CInt(Trim(Splitted(2)))
-                                Dim myOther As String = LCase(Trim(Splitted(3)))
-                                Dim mydata As String = If(Err.Number = 0, HealthCardReader.get_eGK_Data(myPosition, myCommandID, myOther), "")
+                                Dim mySFID As String = LCase(Trim(Splitted(1)))
+                                Dim myReader As Integer = CInt(Trim(Splitted(2)))
+                                Dim myPIN As String = LCase(Trim(Splitted(3)))
+                                Dim mydata As String = If(Err.Number = 0, HealthCardReader.get_eGK_Data(mySFID, myReader, myPIN), "")
                                 Dim ToEncodeAsBytes() As Byte
                                 ToEncodeAsBytes = System.Text.Encoding.UTF8.GetBytes(mydata)
                                 TheReturn = System.Convert.ToBase64String(ToEncodeAsBytes)
                                 If Trim(TheReturn) = "" Then TheReturn = "NoData"
                             Case "record"
-                                Dim myPosition As String = LCase(Trim(Splitted(1)))
-                                Dim myTool As Integer = CInt(Trim(Splitted(2)))
-                                If Err.Number = 0 Then TheReturn = HealthCardReader.get_record(CInt(myPosition), CStr(myTool), False)
+                                Dim mySFID As String = LCase(Trim(Splitted(1)))
+                                Dim myReader As Integer = CInt(Trim(Splitted(2)))
+                                If Err.Number = 0 Then TheReturn = HealthCardReader.get_record(CInt(mySFID), CStr(myReader), False)
                                 If Trim(TheReturn) = "" Then TheReturn = "NoData"
                             Case "csv"
-                                Dim myPosition As String = LCase(Trim(Splitted(1)))
-                                Dim myTool As Integer = CInt(Trim(Splitted(2)))
-                                If Err.Number = 0 Then TheReturn = HealthCardReader.get_record(CInt(myPosition), CStr(myTool), True)
+                                Dim mySFID As String = LCase(Trim(Splitted(1)))
+                                Dim myReader As Integer = CInt(Trim(Splitted(2)))
+                                If Err.Number = 0 Then TheReturn = HealthCardReader.get_record(CInt(mySFID), CStr(myReader), True)
                                 If Trim(TheReturn) = "" Then TheReturn = "NoData"
 
                             Case "connect"
