@@ -40,7 +40,7 @@ Public Event ClientDisconnected()
     Private _ID As String = ""
     Private MyTimerLock As Boolean = False
     Private MyTimerLockObject As New Object
-    Private _ServerCertThumb As Object = ""
+    Private _ServerCertThumb As String = ""
     Private _CheckSSLPolicy As String = ""
     Private ReadOnly Property CheckSSLPolicy As Boolean
         Get
@@ -48,8 +48,8 @@ Public Event ClientDisconnected()
                 _CheckSSLPolicy = Trim$(RegistryRW_STR("HKCU\Software\Selravio\web\CheckSSLPolicy", True, False))
             End If
             If _CheckSSLPolicy <> "1" And _CheckSSLPolicy <> "0" Then
-                _CheckSSLPolicy = CStr(1)
-                RegistryRW_STR("HKCU\Software\Selravio\web\CheckSSLPolicy", True, True) = CStr(1)
+                _CheckSSLPolicy = "1"
+                RegistryRW_STR("HKCU\Software\Selravio\web\CheckSSLPolicy", True, True) = "1"
             End If
             If _CheckSSLPolicy = "1" Then Return True Else Return False
         End Get
@@ -61,8 +61,8 @@ Public Event ClientDisconnected()
                 myVal = Trim$(RegistryRW_STR("HKCU\Software\Selravio\web\CheckSSLPolicy", True, False))
             End If
             If myVal <> "1" And myVal <> "0" Then
-                myVal = CStr(1)
-                RegistryRW_STR("HKCU\Software\Selravio\web\CheckSSLPolicy", True, True) = CStr(1)
+                myVal = "1"
+                RegistryRW_STR("HKCU\Software\Selravio\web\CheckSSLPolicy", True, True) = "1"
             End If
             If myVal = "1" Then Return True Else Return False
         End Get
@@ -90,14 +90,14 @@ Public Event ClientDisconnected()
                 serverConfig.MaxRequestLength = 100000
                 serverConfig.Name = "Selravio WebSocket Server"
                 If _ServerCertThumb Is Nothing Then _ServerCertThumb = ""
-                _ServerCertThumb = Replace(CStr(_ServerCertThumb), " ", "")
-                If Trim(CStr(_ServerCertThumb)) <> "" Then
+                _ServerCertThumb = Replace(_ServerCertThumb, " ", "")
+                If Trim(_ServerCertThumb) <> "" Then
                     Dim mycert As New SuperSocket.SocketBase.Config.CertificateConfig
                     mycert.StoreLocation = System.Security.Cryptography.X509Certificates.StoreLocation.CurrentUser
                     mycert.StoreName = "My"
-                    mycert.Thumbprint = CStr(_ServerCertThumb)
+                    mycert.Thumbprint = _ServerCertThumb
                     mycert.ClientCertificateRequired = True
-                    serverConfig.Certificate = CType(mycert, SuperSocket.SocketBase.Config.ICertificateConfig)
+                    serverConfig.Certificate = mycert
                     serverConfig.Security = "Tls"
                 End If
                 Server = New WebSocketServer
