@@ -43,7 +43,6 @@ Class HealthCardReader
     Shared Function get_eGK_Data(SFID As Integer, Optional Reader As String = "", Optional PIN As String = "") As String
         On Error Resume Next
         Dim InitCom As Boolean = False
-        Dim VerifyEGKSuccessful As Boolean = False
         Dim resp As String = ""
         Dim MyCSP1 As Object = Nothing
         Dim ok As Boolean
@@ -140,7 +139,6 @@ Class HealthCardReader
             MyCSP = Nothing
             System.GC.Collect()
         End If
-        CardSerials = resp
         Err.Clear()
         Return resp
     End Function
@@ -161,7 +159,6 @@ Class HealthCardReader
             MyCSP = Nothing
             System.GC.Collect()
         End If
-        Readers = resp
         Err.Clear()
         Return resp
     End Function

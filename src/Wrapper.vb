@@ -285,9 +285,7 @@ Public Event ClientDisconnected()
                                 Dim myReader As Integer = CInt(Trim(Splitted(2)))
                                 Dim myPIN As String = LCase(Trim(Splitted(3)))
                                 Dim mydata As String = If(Err.Number = 0, HealthCardReader.get_eGK_Data(mySFID, myReader, myPIN), "")
-                                Dim ToEncodeAsBytes() As Byte
-                                ToEncodeAsBytes = System.Text.Encoding.UTF8.GetBytes(mydata)
-                                TheReturn = System.Convert.ToBase64String(ToEncodeAsBytes)
+                                TheReturn = System.Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(mydata))
                                 If Trim(TheReturn) = "" Then TheReturn = "NoData"
                             Case "record"
                                 Dim mySFID As String = LCase(Trim(Splitted(1)))

@@ -8,7 +8,6 @@ Class Multimedia
         Dim resp As Integer = 0
         Dim defaultDevice = (New AudioSwitcher.AudioApi.CoreAudio.CoreAudioController).DefaultPlaybackDevice
         resp = defaultDevice.Volume
-        Volume = resp
         Err.Clear()
         Return resp
     End Function
